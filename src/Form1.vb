@@ -3,7 +3,7 @@ Imports System.Drawing.Printing
 Public Class Form1
     Inherits Form
 
-    Friend WithEvents RichTextBox1 As New RichTextBoxCls2 With {.Dock = DockStyle.Fill}
+    Friend RichTextBox1 As New RichTextBoxCls2 With {.Dock = DockStyle.Fill}
     Friend HeaderTextBox As New TextBox
     Friend FooterTextBox As New TextBox
     Friend TodayCheckBox As New CheckBox With {.Text = "Today's date", .AutoSize = True}
