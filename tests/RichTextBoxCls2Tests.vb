@@ -49,7 +49,7 @@ Public Class RichTextBoxCls2Tests
                 Dim page = PrintPage(box)
                 Dim found = String.Concat(points.Select(Function(p) If(Inked(page, p.X, p.Y), "1", "0")))
                 Assert.Equal(expected(borderType), found)
-                Assert.Empty(InkedColumns(page, New Rectangle(100, 100, 600, 900)))
+                Assert.Empty(InkedColumns(page, MarginArea))
             End Using
         Next
     End Sub
