@@ -148,6 +148,8 @@ Public Class RichTextBoxCls2
 
         Result = System.IntPtr.Zero
         Result = SendMessage(Me.Handle, EM_FORMATRANGE, wp, lp)
+        ' A zero lParam frees the formatting data the control cached for this DC.
+        SendMessage(Me.Handle, EM_FORMATRANGE, System.IntPtr.Zero, System.IntPtr.Zero)
 
         ' SendMessage returns only after the control has read the structure, so the buffer can be
         ' freed here.
@@ -181,7 +183,7 @@ Public Class RichTextBoxCls2
 
         Select Case BorderTypeSave
             Case 1
-                e.Graphics.DrawRectangle(New Pen(Color.Gray), New Rectangle(Left - 20, Topp, Right - (Left - 30), Bottom - Topp))
+                e.Graphics.DrawRectangle(Pens.Gray, New Rectangle(Left - 20, Topp, Right - (Left - 30), Bottom - Topp))
 
             Case 2
 
@@ -201,11 +203,12 @@ Public Class RichTextBoxCls2
 
                 path.AddLine(New Point(Left - 20, Bottom - 10), New Point(Left - 20, Topp + 10))
 
-                e.Graphics.DrawPath(New Pen(Color.Gray, 1), path)
+                e.Graphics.DrawPath(Pens.Gray, path)
+                path.Dispose()
 
             Case 3
-                e.Graphics.DrawLine(New Pen(Color.Gray), Left, Topp, Right, Topp)
-                e.Graphics.DrawLine(New Pen(Color.Gray), Left, Bottom, Right, Bottom)
+                e.Graphics.DrawLine(Pens.Gray, Left, Topp, Right, Topp)
+                e.Graphics.DrawLine(Pens.Gray, Left, Bottom, Right, Bottom)
         End Select
 
         Dim FooterString1 As String = ""
@@ -218,6 +221,8 @@ Public Class RichTextBoxCls2
         ' The footer is right-aligned 20 units below the bottom margin.
         e.Graphics.DrawString(FooterString1, HeaderFont, Brushes.Black, leftMargin + contentWidth - CInt(footerStringHeight.Width) - 3, topMargin + contenteight + 20)
 
+        HeaderFont.Dispose()
+        FooterFont.Dispose()
         Return Result.ToInt32
     End Function
 

@@ -1,7 +1,7 @@
 /* Stand-in for the Windows DLL USER32, built as libUSER32.so for Mono.
    The rich-edit renderer behind it is not rebuilt: EM_FORMATRANGE draws nothing and lays the
    characters out in fixed 120 by 240 twip cells (a 10-point character) to tell where the page
-   ends. Every other message answers 0. */
+   ends; with a zero lParam it has no cached data to free. Every other message answers 0. */
 #include <stdint.h>
 
 #define EM_FORMATRANGE 0x439
@@ -14,7 +14,7 @@ typedef struct { void *hdc, *hdcTarget; RECT rc, rcPage; CHARRANGE chrg; } FORMA
 
 intptr_t SendMessageA(void *hwnd, int32_t msg, intptr_t wParam, intptr_t lParam)
 {
-    if (msg != EM_FORMATRANGE)
+    if (msg != EM_FORMATRANGE || lParam == 0)
         return 0;
     const FORMATRANGE *fr = (const FORMATRANGE *)lParam;
     int64_t columns = (fr->rc.right - fr->rc.left) / CELL_WIDTH;
