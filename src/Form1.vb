@@ -54,7 +54,7 @@ Public Class Form1
             .TodayYesNo = TodayCheckBox.Checked
             .PageYesNo = PageCheckBox.Checked
             .PageNumber = PageNumber
-            .BorberType = BorderComboBox.SelectedIndex
+            .BorderType = BorderComboBox.SelectedIndex
             NextCharPos = .Print(e)
             e.HasMorePages = NextCharPos < .TextLength
         End With

@@ -50,7 +50,7 @@ Public Class RichTextBoxCls2
         End Set
     End Property
 
-    Public WriteOnly Property BorberType() As Integer
+    Public WriteOnly Property BorderType() As Integer
         Set(ByVal Value As Integer)
             BorderTypeSave = Value
         End Set

@@ -45,7 +45,7 @@ Public Class RichTextBoxCls2Tests
         Dim points = {New Point(400, 90), New Point(400, 1010), New Point(80, 550), New Point(710, 550), New Point(730, 550), New Point(80, 90)}
         Dim expected = {"000000", "111101", "111010", "110000"}
         For borderType = 0 To 3
-            Using box As New RichTextBoxCls2 With {.BorberType = borderType}
+            Using box As New RichTextBoxCls2 With {.BorderType = borderType}
                 Dim page = PrintPage(box)
                 Dim found = String.Concat(points.Select(Function(p) If(Inked(page, p.X, p.Y), "1", "0")))
                 Assert.Equal(expected(borderType), found)
