@@ -159,7 +159,7 @@ Public Class RichTextBoxCls2
         Dim leftMargin As Integer = e.MarginBounds.Left
         Dim topMargin As Integer = e.MarginBounds.Top
         Dim contentWidth As Integer = e.MarginBounds.Width
-        Dim contenteight As Integer = e.MarginBounds.Height
+        Dim contentHeight As Integer = e.MarginBounds.Height
 
         ' The header and border lines sit 10 units outside the top and bottom margins.
         Dim Topp As Integer = topMargin - 10
@@ -219,7 +219,7 @@ Public Class RichTextBoxCls2
 
         Dim footerStringHeight As SizeF = e.Graphics.MeasureString(FooterString1, HeaderFont)
         ' The footer is right-aligned 20 units below the bottom margin.
-        e.Graphics.DrawString(FooterString1, HeaderFont, Brushes.Black, leftMargin + contentWidth - CInt(footerStringHeight.Width) - 3, topMargin + contenteight + 20)
+        e.Graphics.DrawString(FooterString1, HeaderFont, Brushes.Black, leftMargin + contentWidth - CInt(footerStringHeight.Width) - 3, topMargin + contentHeight + 20)
 
         HeaderFont.Dispose()
         FooterFont.Dispose()
