@@ -61,7 +61,7 @@ Public Class RichTextBoxCls2
     ''' PrintPageEventArgs bounds are in hundredths of an inch and EM_FORMATRANGE takes twips (1440
     ''' per inch), so a 100-unit margin becomes 1440.
     ''' </summary>
-    Private Const AnInch As Double = 14.4
+    Private Const TwipsPerHundredthInch As Double = 14.4
     Private Const WM_USER As Integer = &H400
     Private Const EM_FORMATRANGE As Integer = WM_USER + 57  '&H439 (1081)
 
@@ -114,15 +114,15 @@ Public Class RichTextBoxCls2
         Dim Result As New System.IntPtr
         Dim fr As New FORMATRANGE
 
-        rd.Top = CInt(e.MarginBounds.Top * AnInch)
-        rd.Bottom = CInt(e.MarginBounds.Bottom * AnInch)
-        rd.Left = CInt(e.MarginBounds.Left * AnInch)
-        rd.Right = CInt(e.MarginBounds.Right * AnInch)
+        rd.Top = CInt(e.MarginBounds.Top * TwipsPerHundredthInch)
+        rd.Bottom = CInt(e.MarginBounds.Bottom * TwipsPerHundredthInch)
+        rd.Left = CInt(e.MarginBounds.Left * TwipsPerHundredthInch)
+        rd.Right = CInt(e.MarginBounds.Right * TwipsPerHundredthInch)
 
-        rc.Top = CInt(e.PageBounds.Top * AnInch)
-        rc.Bottom = CInt(e.PageBounds.Bottom * AnInch)
-        rc.Left = CInt(e.PageBounds.Left * AnInch)
-        rc.Right = CInt(e.PageBounds.Right * AnInch)
+        rc.Top = CInt(e.PageBounds.Top * TwipsPerHundredthInch)
+        rc.Bottom = CInt(e.PageBounds.Bottom * TwipsPerHundredthInch)
+        rc.Left = CInt(e.PageBounds.Left * TwipsPerHundredthInch)
+        rc.Right = CInt(e.PageBounds.Right * TwipsPerHundredthInch)
 
 
         ' Until ReleaseHdc, this Graphics must not be drawn on, so all DrawString calls come after
