@@ -1,5 +1,3 @@
-Imports System.Drawing.Printing
-
 Public Class Form1
     Inherits Form
 

@@ -1,6 +1,3 @@
-Imports System.Drawing.Printing
-
-
 Public Class RichTextBoxCls2
     Inherits System.Windows.Forms.RichTextBox
     Private Declare Function SendMessage Lib "USER32" Alias "SendMessageA" (ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wp As IntPtr, ByVal lp As IntPtr) As IntPtr
